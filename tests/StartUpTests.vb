@@ -1,3 +1,4 @@
+Imports System.Reflection
 Imports Microsoft.Win32
 Imports Xunit
 
@@ -13,12 +14,14 @@ Public Class StartUp
     Friend ReadOnly EvaluationTimeCurrent As Integer
     Friend ReadOnly Expired As Boolean
     Friend ReadOnly StoredFirstRun As Object
+    Friend ReadOnly RecheckTimer As Object
 
     Public Sub New()
         Bootstrapper.Initializer.ForgotConnection()
         HardwareID = License.Status.HardwareID
         EvaluationTimeCurrent = License.Status.Evaluation_Time_Current
         Expired = License.Status.Expired
+        RecheckTimer = GetType(Core.LicenseProvider2).GetNestedType("ClassImporterSchema", BindingFlags.NonPublic).GetField("m_AdvisorWrapper", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing)
         Using key As RegistryKey = Registry.CurrentUser.CreateSubKey("Software\Licensing")
             StoredFirstRun = key.GetValue("FirstRun")
         End Using
@@ -51,6 +54,7 @@ Public Class StartUpTests
         Assert.Equal(Interop.StringCodec.LicenseCrypto.GetHardwareId(True, True, True, True), startUp.HardwareID)
         Assert.Equal(0, startUp.EvaluationTimeCurrent)
         Assert.False(startUp.Expired)
+        Assert.NotNull(startUp.RecheckTimer)
         Dim firstRun As DateTime = Interop.StringCodec.DecodeDate(CStr(startUp.StoredFirstRun))
         Assert.InRange(DateTime.Now - firstRun, TimeSpan.Zero, TimeSpan.FromMinutes(5))
     End Sub
