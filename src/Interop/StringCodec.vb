@@ -29,7 +29,7 @@ Friend NotInheritable Class StringCodec
     ''' Throws FormatException for text that is not Base64.
     ''' </summary>
     Friend Shared Function DecodeString(ByVal stored As String) As String
-        Return Encoding.UTF8.GetString(Scramble(Convert.FromBase64String(stored)))
+        Return Encoding.UTF8.GetString(Scramble(DirectCast(Core.LicenseProvider2.FlushConnection(stored), Byte())))
     End Function
 
     ''' <summary>
