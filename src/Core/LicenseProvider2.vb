@@ -320,10 +320,10 @@ Partial Friend Class LicenseProvider2
     ''' same state, so mixed calls draw from one sequence, and equal seeds give equal sequences.
     ''' </summary>
     Friend NotInheritable Class XorShiftRandom
-        Dim m_ObserverWrapper As UInt32
-        Dim _AttrWrapper As UInt32
-        Dim valueWrapper As UInt32
-        Dim m_AuthenticationWrapper As UInt32
+        Dim m_X As UInt32
+        Dim m_Y As UInt32
+        Dim m_Z As UInt32
+        Dim m_W As UInt32
 
         ''' <summary>
         ''' Seeds from Environment.TickCount, so instances created within the same millisecond
@@ -349,34 +349,34 @@ Partial Friend Class LicenseProvider2
         ''' even for seed 0.
         ''' </summary>
         Public Sub Seed(ByVal res As Integer)
-            Me.m_ObserverWrapper = CUInt(res And &HFFFFFFFFL)
-            _AttrWrapper = 842502087UI
-            valueWrapper = 3579807591UI
-            m_AuthenticationWrapper = 273326509UI
+            Me.m_X = CUInt(res And &HFFFFFFFFL)
+            m_Y = 842502087UI
+            m_Z = 3579807591UI
+            m_W = 273326509UI
         End Sub
 
         Public Function NextUInt() As UInt32
             ' Left shifts on UInt32 drop the high bits without raising an overflow.
-            Dim atInitWrapper As UInt32 = (Me.m_ObserverWrapper Xor (Me.m_ObserverWrapper << 11))
-            m_ObserverWrapper = _AttrWrapper
-            _AttrWrapper = valueWrapper
-            valueWrapper = m_AuthenticationWrapper
+            Dim atInitWrapper As UInt32 = (Me.m_X Xor (Me.m_X << 11))
+            m_X = m_Y
+            m_Y = m_Z
+            m_Z = m_W
 
-            m_AuthenticationWrapper = ((m_AuthenticationWrapper Xor (m_AuthenticationWrapper >> 19)) Xor (atInitWrapper Xor (atInitWrapper >> 8)))
-            Return m_AuthenticationWrapper
+            m_W = ((m_W Xor (m_W >> 19)) Xor (atInitWrapper Xor (atInitWrapper >> 8)))
+            Return m_W
         End Function
 
         ''' <summary>
         ''' Masking with Integer.MaxValue clears the top bit, giving a value from 0 to 2147483647.
         ''' </summary>
         Public Function NextInt() As Integer
-            Dim atInitWrapper As UInt32 = (Me.m_ObserverWrapper Xor (Me.m_ObserverWrapper << 11))
-            m_ObserverWrapper = _AttrWrapper
-            _AttrWrapper = valueWrapper
-            valueWrapper = m_AuthenticationWrapper
+            Dim atInitWrapper As UInt32 = (Me.m_X Xor (Me.m_X << 11))
+            m_X = m_Y
+            m_Y = m_Z
+            m_Z = m_W
 
-            m_AuthenticationWrapper = ((m_AuthenticationWrapper Xor (m_AuthenticationWrapper >> 19)) Xor (atInitWrapper Xor (atInitWrapper >> 8)))
-            Return CInt(Integer.MaxValue And m_AuthenticationWrapper)
+            m_W = ((m_W Xor (m_W >> 19)) Xor (atInitWrapper Xor (atInitWrapper >> 8)))
+            Return CInt(Integer.MaxValue And m_W)
         End Function
 
         ''' <summary>
@@ -388,13 +388,13 @@ Partial Friend Class LicenseProvider2
             If (identID < 0) Then
                 Throw New ArgumentOutOfRangeException("upperBound", identID, "upperBound must be >=0")
             End If
-            Dim atInitWrapper As UInt32 = (Me.m_ObserverWrapper Xor (Me.m_ObserverWrapper << 11))
-            m_ObserverWrapper = _AttrWrapper
-            _AttrWrapper = valueWrapper
-            valueWrapper = m_AuthenticationWrapper
+            Dim atInitWrapper As UInt32 = (Me.m_X Xor (Me.m_X << 11))
+            m_X = m_Y
+            m_Y = m_Z
+            m_Z = m_W
 
-            m_AuthenticationWrapper = ((m_AuthenticationWrapper Xor (m_AuthenticationWrapper >> 19)) Xor (atInitWrapper Xor (atInitWrapper >> 8)))
-            Return CInt(Fix((4.656612873077393E-10 * CInt(Integer.MaxValue And m_AuthenticationWrapper)) * identID))
+            m_W = ((m_W Xor (m_W >> 19)) Xor (atInitWrapper Xor (atInitWrapper >> 8)))
+            Return CInt(Fix((4.656612873077393E-10 * CInt(Integer.MaxValue And m_W)) * identID))
         End Function
 
         ''' <summary>
@@ -406,19 +406,19 @@ Partial Friend Class LicenseProvider2
             If (flags_init > cust_end) Then
                 Throw New ArgumentOutOfRangeException("upperBound", cust_end, "upperBound must be >=lowerBound")
             End If
-            Dim atInitWrapper As UInt32 = (Me.m_ObserverWrapper Xor (Me.m_ObserverWrapper << 11))
-            m_ObserverWrapper = _AttrWrapper
-            _AttrWrapper = valueWrapper
-            valueWrapper = m_AuthenticationWrapper
+            Dim atInitWrapper As UInt32 = (Me.m_X Xor (Me.m_X << 11))
+            m_X = m_Y
+            m_Y = m_Z
+            m_Z = m_W
 
             Dim tmp As Integer = (cust_end - flags_init)
             If (tmp < 0) Then
-                m_AuthenticationWrapper = ((m_AuthenticationWrapper Xor (m_AuthenticationWrapper >> 19)) Xor (atInitWrapper Xor (atInitWrapper >> 8)))
-                Return (flags_init + CInt(Fix((2.3283064365386963E-10 * m_AuthenticationWrapper) * (CLng(cust_end) - CLng(flags_init)))))
+                m_W = ((m_W Xor (m_W >> 19)) Xor (atInitWrapper Xor (atInitWrapper >> 8)))
+                Return (flags_init + CInt(Fix((2.3283064365386963E-10 * m_W) * (CLng(cust_end) - CLng(flags_init)))))
             End If
 
-            m_AuthenticationWrapper = ((m_AuthenticationWrapper Xor (m_AuthenticationWrapper >> 19)) Xor (atInitWrapper Xor (atInitWrapper >> 8)))
-            Return (flags_init + CInt(Fix((4.656612873077393E-10 * CInt(Integer.MaxValue And m_AuthenticationWrapper)) * tmp)))
+            m_W = ((m_W Xor (m_W >> 19)) Xor (atInitWrapper Xor (atInitWrapper >> 8)))
+            Return (flags_init + CInt(Fix((4.656612873077393E-10 * CInt(Integer.MaxValue And m_W)) * tmp)))
         End Function
 
         ''' <summary>
@@ -426,13 +426,13 @@ Partial Friend Class LicenseProvider2
         ''' reaches 1.0.
         ''' </summary>
         Public Function NextDouble() As Double
-            Dim atInitWrapper As UInt32 = (Me.m_ObserverWrapper Xor (Me.m_ObserverWrapper << 11))
-            m_ObserverWrapper = _AttrWrapper
-            _AttrWrapper = valueWrapper
-            valueWrapper = m_AuthenticationWrapper
+            Dim atInitWrapper As UInt32 = (Me.m_X Xor (Me.m_X << 11))
+            m_X = m_Y
+            m_Y = m_Z
+            m_Z = m_W
 
-            m_AuthenticationWrapper = ((m_AuthenticationWrapper Xor (m_AuthenticationWrapper >> 19)) Xor (atInitWrapper Xor (atInitWrapper >> 8)))
-            Return (4.656612873077393E-10 * (Integer.MaxValue And m_AuthenticationWrapper))
+            m_W = ((m_W Xor (m_W >> 19)) Xor (atInitWrapper Xor (atInitWrapper >> 8)))
+            Return (4.656612873077393E-10 * (Integer.MaxValue And m_W))
         End Function
 
         ''' <summary>
@@ -442,10 +442,10 @@ Partial Friend Class LicenseProvider2
         ''' NullReferenceException.
         ''' </summary>
         Public Sub NextBytes(ByVal last As Byte())
-            Dim x As UInt32 = Me.m_ObserverWrapper
-            Dim y As UInt32 = Me._AttrWrapper
-            Dim z As UInt32 = Me.valueWrapper
-            Dim w As UInt32 = Me.m_AuthenticationWrapper
+            Dim x As UInt32 = Me.m_X
+            Dim y As UInt32 = Me.m_Y
+            Dim z As UInt32 = Me.m_Z
+            Dim w As UInt32 = Me.m_W
             Dim itemWrapper As Integer = 0
 
             Dim val As UInt32
@@ -488,10 +488,10 @@ Partial Friend Class LicenseProvider2
                 End If
             End If
 
-            Me.m_ObserverWrapper = x
-            Me._AttrWrapper = y
-            Me.valueWrapper = z
-            Me.m_AuthenticationWrapper = w
+            Me.m_X = x
+            Me.m_Y = y
+            Me.m_Z = z
+            Me.m_W = w
         End Sub
 
         ''' <summary>
@@ -506,12 +506,12 @@ Partial Friend Class LicenseProvider2
         Public Function NextBool() As Boolean
             If (Me.schemaWrapper = 32) Then
                 ' Generate 32 more bits.
-                Dim y As UInt32 = (Me.m_ObserverWrapper Xor (Me.m_ObserverWrapper << 11))
-                Me.m_ObserverWrapper = Me._AttrWrapper
-                Me._AttrWrapper = Me.valueWrapper
-                Me.valueWrapper = Me.m_AuthenticationWrapper
-                Me.m_AuthenticationWrapper = ((Me.m_AuthenticationWrapper Xor (Me.m_AuthenticationWrapper >> 19)) Xor (y Xor (y >> 8)))
-                _ComparatorWrapper = Me.m_AuthenticationWrapper
+                Dim y As UInt32 = (Me.m_X Xor (Me.m_X << 11))
+                Me.m_X = Me.m_Y
+                Me.m_Y = Me.m_Z
+                Me.m_Z = Me.m_W
+                Me.m_W = ((Me.m_W Xor (Me.m_W >> 19)) Xor (y Xor (y >> 8)))
+                _ComparatorWrapper = Me.m_W
 
                 Me.schemaWrapper = 1
                 Return ((_ComparatorWrapper And 1UI) = 1UI)
