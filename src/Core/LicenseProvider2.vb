@@ -357,12 +357,12 @@ Partial Friend Class LicenseProvider2
 
         Public Function NextUInt() As UInt32
             ' Left shifts on UInt32 drop the high bits without raising an overflow.
-            Dim atInitWrapper As UInt32 = (Me.m_X Xor (Me.m_X << 11))
+            Dim t As UInt32 = (Me.m_X Xor (Me.m_X << 11))
             m_X = m_Y
             m_Y = m_Z
             m_Z = m_W
 
-            m_W = ((m_W Xor (m_W >> 19)) Xor (atInitWrapper Xor (atInitWrapper >> 8)))
+            m_W = ((m_W Xor (m_W >> 19)) Xor (t Xor (t >> 8)))
             Return m_W
         End Function
 
@@ -370,12 +370,12 @@ Partial Friend Class LicenseProvider2
         ''' Masking with Integer.MaxValue clears the top bit, giving a value from 0 to 2147483647.
         ''' </summary>
         Public Function NextInt() As Integer
-            Dim atInitWrapper As UInt32 = (Me.m_X Xor (Me.m_X << 11))
+            Dim t As UInt32 = (Me.m_X Xor (Me.m_X << 11))
             m_X = m_Y
             m_Y = m_Z
             m_Z = m_W
 
-            m_W = ((m_W Xor (m_W >> 19)) Xor (atInitWrapper Xor (atInitWrapper >> 8)))
+            m_W = ((m_W Xor (m_W >> 19)) Xor (t Xor (t >> 8)))
             Return CInt(Integer.MaxValue And m_W)
         End Function
 
@@ -388,12 +388,12 @@ Partial Friend Class LicenseProvider2
             If (identID < 0) Then
                 Throw New ArgumentOutOfRangeException("upperBound", identID, "upperBound must be >=0")
             End If
-            Dim atInitWrapper As UInt32 = (Me.m_X Xor (Me.m_X << 11))
+            Dim t As UInt32 = (Me.m_X Xor (Me.m_X << 11))
             m_X = m_Y
             m_Y = m_Z
             m_Z = m_W
 
-            m_W = ((m_W Xor (m_W >> 19)) Xor (atInitWrapper Xor (atInitWrapper >> 8)))
+            m_W = ((m_W Xor (m_W >> 19)) Xor (t Xor (t >> 8)))
             Return CInt(Fix((4.656612873077393E-10 * CInt(Integer.MaxValue And m_W)) * identID))
         End Function
 
@@ -406,18 +406,18 @@ Partial Friend Class LicenseProvider2
             If (flags_init > cust_end) Then
                 Throw New ArgumentOutOfRangeException("upperBound", cust_end, "upperBound must be >=lowerBound")
             End If
-            Dim atInitWrapper As UInt32 = (Me.m_X Xor (Me.m_X << 11))
+            Dim t As UInt32 = (Me.m_X Xor (Me.m_X << 11))
             m_X = m_Y
             m_Y = m_Z
             m_Z = m_W
 
             Dim tmp As Integer = (cust_end - flags_init)
             If (tmp < 0) Then
-                m_W = ((m_W Xor (m_W >> 19)) Xor (atInitWrapper Xor (atInitWrapper >> 8)))
+                m_W = ((m_W Xor (m_W >> 19)) Xor (t Xor (t >> 8)))
                 Return (flags_init + CInt(Fix((2.3283064365386963E-10 * m_W) * (CLng(cust_end) - CLng(flags_init)))))
             End If
 
-            m_W = ((m_W Xor (m_W >> 19)) Xor (atInitWrapper Xor (atInitWrapper >> 8)))
+            m_W = ((m_W Xor (m_W >> 19)) Xor (t Xor (t >> 8)))
             Return (flags_init + CInt(Fix((4.656612873077393E-10 * CInt(Integer.MaxValue And m_W)) * tmp)))
         End Function
 
@@ -426,12 +426,12 @@ Partial Friend Class LicenseProvider2
         ''' reaches 1.0.
         ''' </summary>
         Public Function NextDouble() As Double
-            Dim atInitWrapper As UInt32 = (Me.m_X Xor (Me.m_X << 11))
+            Dim t As UInt32 = (Me.m_X Xor (Me.m_X << 11))
             m_X = m_Y
             m_Y = m_Z
             m_Z = m_W
 
-            m_W = ((m_W Xor (m_W >> 19)) Xor (atInitWrapper Xor (atInitWrapper >> 8)))
+            m_W = ((m_W Xor (m_W >> 19)) Xor (t Xor (t >> 8)))
             Return (4.656612873077393E-10 * (Integer.MaxValue And m_W))
         End Function
 
@@ -446,43 +446,43 @@ Partial Friend Class LicenseProvider2
             Dim y As UInt32 = Me.m_Y
             Dim z As UInt32 = Me.m_Z
             Dim w As UInt32 = Me.m_W
-            Dim itemWrapper As Integer = 0
+            Dim index As Integer = 0
 
             Dim val As UInt32
             ' Loops while at least four bytes remain. For length 5, the loop fills bytes 0 to 3
             ' and the tail fills byte 4.
-            While (itemWrapper < (last.Length - 3))
+            While (index < (last.Length - 3))
                 val = (x Xor (x << 11))
                 x = y
                 y = z
                 z = w
                 w = (w Xor (w >> 19)) Xor (val Xor (val >> 8))
-                last(itemWrapper) = CByte((w And 255UI))
-                itemWrapper += 1
-                last(itemWrapper) = CByte(((w And 65280UI) >> 8))
-                itemWrapper += 1
-                last(itemWrapper) = CByte(((w And 16711680UI) >> 16))
-                itemWrapper += 1
-                last(itemWrapper) = CByte(((w And 4278190080UI) >> 24))
-                itemWrapper += 1
+                last(index) = CByte((w And 255UI))
+                index += 1
+                last(index) = CByte(((w And 65280UI) >> 8))
+                index += 1
+                last(index) = CByte(((w And 16711680UI) >> 16))
+                index += 1
+                last(index) = CByte(((w And 4278190080UI) >> 24))
+                index += 1
             End While
 
-            If (itemWrapper < last.Length) Then
+            If (index < last.Length) Then
                 val = (x Xor (x << 11))
                 x = y
                 y = z
                 z = w
                 w = (w Xor (w >> 19)) Xor (val Xor (val >> 8))
-                last(itemWrapper) = CByte((w And 255UI))
-                itemWrapper += 1
-                If (itemWrapper < last.Length) Then
-                    last(itemWrapper) = CByte(((w And 65280UI) >> 8))
-                    itemWrapper += 1
-                    If (itemWrapper < last.Length) Then
-                        last(itemWrapper) = CByte(((w And 16711680UI) >> 16))
-                        itemWrapper += 1
-                        If (itemWrapper < last.Length) Then
-                            last(itemWrapper) = CByte(((w And 4278190080UI) >> 24))
+                last(index) = CByte((w And 255UI))
+                index += 1
+                If (index < last.Length) Then
+                    last(index) = CByte(((w And 65280UI) >> 8))
+                    index += 1
+                    If (index < last.Length) Then
+                        last(index) = CByte(((w And 16711680UI) >> 16))
+                        index += 1
+                        If (index < last.Length) Then
+                            last(index) = CByte(((w And 4278190080UI) >> 24))
                         End If
                     End If
                 End If
@@ -497,29 +497,29 @@ Partial Friend Class LicenseProvider2
         ''' <summary>
         ''' Starts at 32 so that the first NextBool call generates a fresh word.
         ''' </summary>
-        Private schemaWrapper As Integer = 32
-        Private _ComparatorWrapper As UInt32
+        Private bitCount As Integer = 32
+        Private bitBuffer As UInt32
         ''' <summary>
         ''' One 32-bit word serves 32 calls, read from the lowest bit upward, so a new word is drawn
         ''' only on every 32nd call.
         ''' </summary>
         Public Function NextBool() As Boolean
-            If (Me.schemaWrapper = 32) Then
+            If (Me.bitCount = 32) Then
                 ' Generate 32 more bits.
                 Dim y As UInt32 = (Me.m_X Xor (Me.m_X << 11))
                 Me.m_X = Me.m_Y
                 Me.m_Y = Me.m_Z
                 Me.m_Z = Me.m_W
                 Me.m_W = ((Me.m_W Xor (Me.m_W >> 19)) Xor (y Xor (y >> 8)))
-                _ComparatorWrapper = Me.m_W
+                bitBuffer = Me.m_W
 
-                Me.schemaWrapper = 1
-                Return ((_ComparatorWrapper And 1UI) = 1UI)
+                Me.bitCount = 1
+                Return ((bitBuffer And 1UI) = 1UI)
             End If
 
-            Me.schemaWrapper += 1
-            _ComparatorWrapper = (_ComparatorWrapper >> 1)
-            Return ((_ComparatorWrapper And 1UI) = 1UI)
+            Me.bitCount += 1
+            bitBuffer = (bitBuffer >> 1)
+            Return ((bitBuffer And 1UI) = 1UI)
         End Function
     End Class
 
