@@ -335,11 +335,11 @@ Partial Friend Class LicenseProvider2
 
             Me.Seed(Environment.TickCount)
         End Sub
-        Public Sub New(ByVal startres As Integer)
+        Public Sub New(ByVal seed As Integer)
             MyBase.New()
             Bootstrapper.Initializer.ForgotConnection()
 
-            Me.Seed(startres)
+            Me.Seed(seed)
         End Sub
 
         ''' <summary>
@@ -348,8 +348,8 @@ Partial Friend Class LicenseProvider2
         ''' constants, so only the first word depends on the seed, and the state is not all zero
         ''' even for seed 0.
         ''' </summary>
-        Public Sub Seed(ByVal res As Integer)
-            Me.m_X = CUInt(res And &HFFFFFFFFL)
+        Public Sub Seed(ByVal seed As Integer)
+            Me.m_X = CUInt(seed And &HFFFFFFFFL)
             m_Y = 842502087UI
             m_Z = 3579807591UI
             m_W = 273326509UI
@@ -380,13 +380,13 @@ Partial Friend Class LicenseProvider2
         End Function
 
         ''' <summary>
-        ''' The result lies from 0 to identID minus 1, and is 0 when identID is 0.
-        ''' 4.656612873077393E-10 is 1/2^31, which scales the 31-bit value into [0, 1). For identID
+        ''' The result lies from 0 to upperBound minus 1, and is 0 when upperBound is 0.
+        ''' 4.656612873077393E-10 is 1/2^31, which scales the 31-bit value into [0, 1). For upperBound
         ''' 10 and a raw value of 1073741824, the result is 5.
         ''' </summary>
-        Public Function NextIntMax(ByVal identID As Integer) As Integer
-            If (identID < 0) Then
-                Throw New ArgumentOutOfRangeException("upperBound", identID, "upperBound must be >=0")
+        Public Function NextIntMax(ByVal upperBound As Integer) As Integer
+            If (upperBound < 0) Then
+                Throw New ArgumentOutOfRangeException("upperBound", upperBound, "upperBound must be >=0")
             End If
             Dim t As UInt32 = (Me.m_X Xor (Me.m_X << 11))
             m_X = m_Y
@@ -394,7 +394,7 @@ Partial Friend Class LicenseProvider2
             m_Z = m_W
 
             m_W = ((m_W Xor (m_W >> 19)) Xor (t Xor (t >> 8)))
-            Return CInt(Fix((4.656612873077393E-10 * CInt(Integer.MaxValue And m_W)) * identID))
+            Return CInt(Fix((4.656612873077393E-10 * CInt(Integer.MaxValue And m_W)) * upperBound))
         End Function
 
         ''' <summary>
@@ -402,23 +402,23 @@ Partial Friend Class LicenseProvider2
         ''' lower bound. For bounds 10 and 20 with a raw 31-bit value of 1073741824, the result is
         ''' 10 + Fix(0.5 * 10) = 15.
         ''' </summary>
-        Public Function NextIntRange(ByVal flags_init As Integer, ByVal cust_end As Integer) As Integer
-            If (flags_init > cust_end) Then
-                Throw New ArgumentOutOfRangeException("upperBound", cust_end, "upperBound must be >=lowerBound")
+        Public Function NextIntRange(ByVal lowerBound As Integer, ByVal upperBound As Integer) As Integer
+            If (lowerBound > upperBound) Then
+                Throw New ArgumentOutOfRangeException("upperBound", upperBound, "upperBound must be >=lowerBound")
             End If
             Dim t As UInt32 = (Me.m_X Xor (Me.m_X << 11))
             m_X = m_Y
             m_Y = m_Z
             m_Z = m_W
 
-            Dim tmp As Integer = (cust_end - flags_init)
-            If (tmp < 0) Then
+            Dim range As Integer = (upperBound - lowerBound)
+            If (range < 0) Then
                 m_W = ((m_W Xor (m_W >> 19)) Xor (t Xor (t >> 8)))
-                Return (flags_init + CInt(Fix((2.3283064365386963E-10 * m_W) * (CLng(cust_end) - CLng(flags_init)))))
+                Return (lowerBound + CInt(Fix((2.3283064365386963E-10 * m_W) * (CLng(upperBound) - CLng(lowerBound)))))
             End If
 
             m_W = ((m_W Xor (m_W >> 19)) Xor (t Xor (t >> 8)))
-            Return (flags_init + CInt(Fix((4.656612873077393E-10 * CInt(Integer.MaxValue And m_W)) * tmp)))
+            Return (lowerBound + CInt(Fix((4.656612873077393E-10 * CInt(Integer.MaxValue And m_W)) * range)))
         End Function
 
         ''' <summary>
@@ -441,7 +441,7 @@ Partial Friend Class LicenseProvider2
         ''' unused bytes are dropped. An empty array leaves the state unchanged, and Nothing throws
         ''' NullReferenceException.
         ''' </summary>
-        Public Sub NextBytes(ByVal last As Byte())
+        Public Sub NextBytes(ByVal buffer As Byte())
             Dim x As UInt32 = Me.m_X
             Dim y As UInt32 = Me.m_Y
             Dim z As UInt32 = Me.m_Z
@@ -451,38 +451,38 @@ Partial Friend Class LicenseProvider2
             Dim val As UInt32
             ' Loops while at least four bytes remain. For length 5, the loop fills bytes 0 to 3
             ' and the tail fills byte 4.
-            While (index < (last.Length - 3))
+            While (index < (buffer.Length - 3))
                 val = (x Xor (x << 11))
                 x = y
                 y = z
                 z = w
                 w = (w Xor (w >> 19)) Xor (val Xor (val >> 8))
-                last(index) = CByte((w And 255UI))
+                buffer(index) = CByte((w And 255UI))
                 index += 1
-                last(index) = CByte(((w And 65280UI) >> 8))
+                buffer(index) = CByte(((w And 65280UI) >> 8))
                 index += 1
-                last(index) = CByte(((w And 16711680UI) >> 16))
+                buffer(index) = CByte(((w And 16711680UI) >> 16))
                 index += 1
-                last(index) = CByte(((w And 4278190080UI) >> 24))
+                buffer(index) = CByte(((w And 4278190080UI) >> 24))
                 index += 1
             End While
 
-            If (index < last.Length) Then
+            If (index < buffer.Length) Then
                 val = (x Xor (x << 11))
                 x = y
                 y = z
                 z = w
                 w = (w Xor (w >> 19)) Xor (val Xor (val >> 8))
-                last(index) = CByte((w And 255UI))
+                buffer(index) = CByte((w And 255UI))
                 index += 1
-                If (index < last.Length) Then
-                    last(index) = CByte(((w And 65280UI) >> 8))
+                If (index < buffer.Length) Then
+                    buffer(index) = CByte(((w And 65280UI) >> 8))
                     index += 1
-                    If (index < last.Length) Then
-                        last(index) = CByte(((w And 16711680UI) >> 16))
+                    If (index < buffer.Length) Then
+                        buffer(index) = CByte(((w And 16711680UI) >> 16))
                         index += 1
-                        If (index < last.Length) Then
-                            last(index) = CByte(((w And 4278190080UI) >> 24))
+                        If (index < buffer.Length) Then
+                            buffer(index) = CByte(((w And 4278190080UI) >> 24))
                         End If
                     End If
                 End If
