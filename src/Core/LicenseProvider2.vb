@@ -394,7 +394,7 @@ Partial Friend Class LicenseProvider2
             m_Z = m_W
 
             m_W = ((m_W Xor (m_W >> 19)) Xor (t Xor (t >> 8)))
-            Return CInt(Fix((4.656612873077393E-10 * CInt(Integer.MaxValue And m_W)) * upperBound))
+            Return CInt(Fix((4.656612873077393E-10 * (Integer.MaxValue And m_W)) * upperBound))
         End Function
 
         ''' <summary>
@@ -418,7 +418,7 @@ Partial Friend Class LicenseProvider2
             End If
 
             m_W = ((m_W Xor (m_W >> 19)) Xor (t Xor (t >> 8)))
-            Return (lowerBound + CInt(Fix((4.656612873077393E-10 * CInt(Integer.MaxValue And m_W)) * range)))
+            Return (lowerBound + CInt(Fix((4.656612873077393E-10 * (Integer.MaxValue And m_W)) * range)))
         End Function
 
         ''' <summary>
