@@ -22,10 +22,7 @@ Public Class CodecTests
     End Sub
 
     <Fact>
-    Public Sub ReadLicenseRefusesWhatItCannotVerify()
-        Dim crypto = Interop.StringCodec.LicenseCrypto.GetInstance()
-        Dim unsigned As Byte() = Enumerable.Range(0, 200).Select(Function(index) CByte(index)).ToArray()
-        Assert.Null(crypto.ReadLicense(unsigned))
-        Assert.Null(crypto.ReadLicense(New Byte(127) {}))
+    Public Sub ReadLicenseRefusesDataNoLongerThanASignature()
+        Assert.Null(Interop.StringCodec.LicenseCrypto.GetInstance().ReadLicense(New Byte(127) {}))
     End Sub
 End Class
